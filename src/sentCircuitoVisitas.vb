@@ -44,8 +44,8 @@ Public Class sentCircuitoVisitas
         Return ""
     End Function
     ''' <summary>
-    ''' Returns the same table object on every call. Its rows are cleared first, so a failed fill
-    ''' returns it empty, and an earlier result held by the caller is replaced.
+    ''' Returns the same table object on every call. Its rows are cleared first, so an earlier
+    ''' result held by the caller is replaced.
     ''' </summary>
     Public Function DsRecorrerCodigo(ByVal CodEmpresa As Long) As DataTable
         dtCodigo.Rows.Clear()
@@ -60,6 +60,7 @@ Public Class sentCircuitoVisitas
             da = New SqlDataAdapter(cmd)
             da.Fill(dtCodigo)
         Catch error1 As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -83,6 +84,7 @@ Public Class sentCircuitoVisitas
             da = New SqlDataAdapter(cmd)
             da.Fill(dtDescripcion)
         Catch error1 As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
@@ -108,8 +110,6 @@ Public Class sentCircuitoVisitas
             cmd.Connection = sqlc
             dr = cmd.ExecuteReader
             Try
-                ' If reading fails, the empty Catch lets the function end without a Return, so it
-                ' gives False, the Boolean default.
                 dr.Read()
                 If dr("Existe") = "True" Then
                     Return True
@@ -117,15 +117,14 @@ Public Class sentCircuitoVisitas
                     Return False
                 End If
             Catch
-
+                Throw
             Finally
                 ' The reader is closed before the connection is released, since cmd and sqlc are
                 ' reused by every method of this instance.
                 dr.Close()
-                ser.Cerrar(sqlc)
             End Try
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
     End Function
     ''' <summary>
@@ -151,13 +150,12 @@ Public Class sentCircuitoVisitas
                     Return False
                 End If
             Catch
-
+                Throw
             Finally
                 dr.Close()
-                ser.Cerrar(sqlc)
             End Try
         Finally
-
+            ser.Cerrar(sqlc)
         End Try
     End Function
     Public Function CargarVisitas(ByVal codCliente As Long, ByVal empcodigo As Long) As DataTable
@@ -176,6 +174,7 @@ Public Class sentCircuitoVisitas
             da = New SqlDataAdapter(cmd)
             da.Fill(dt)
         Catch error1 As Exception
+            Throw
         Finally
             ser.Cerrar(sqlc)
         End Try
