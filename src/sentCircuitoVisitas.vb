@@ -95,15 +95,14 @@ Public Class sentCircuitoVisitas
     Private ds As DataSet
     Private dt As New DataTable("RESULTADO")
     ''' <summary>
-    ''' CodCliente is matched against CODCIRCUITO. The query always yields one row, holding 'False'
-    ''' for a count of zero or 'True' otherwise.
+    ''' The query always yields one row, holding 'False' for a count of zero or 'True' otherwise.
     ''' </summary>
-    Public Function ExisteVisitas(ByVal CodCliente As Long, ByVal CodEmpresa As Long) As Boolean
+    Public Function ExisteVisitas(ByVal CodCircuito As Long, ByVal CodEmpresa As Long) As Boolean
         ser.Abrir(sqlc)
         sql = ""
-        sql = "select case when (SELECT count(*) as cantidad FROM CIRCUITOVISITAS where codempresa = " & CodEmpresa & " and codcircuito = " & CodCliente & ") <= 0 " & _
+        sql = "select case when (SELECT count(*) as cantidad FROM CIRCUITOVISITAS where codempresa = " & CodEmpresa & " and codcircuito = " & CodCircuito & ") <= 0 " & _
                                 " then 'False' when " & _
-                                "(SELECT count(*) as cantidad FROM CIRCUITOVISITAS where codempresa = " & CodEmpresa & " and codcircuito = " & CodCliente & ") > 0 " & _
+                                "(SELECT count(*) as cantidad FROM CIRCUITOVISITAS where codempresa = " & CodEmpresa & " and codcircuito = " & CodCircuito & ") > 0 " & _
                                 " then 'True' end as Existe "
         Try
             cmd.CommandText = sql
@@ -130,13 +129,13 @@ Public Class sentCircuitoVisitas
     ''' <summary>
     ''' This is the same test as ExisteVisitas, narrowed to one CODDIAS value.
     ''' </summary>
-    Public Function ExisteDetalleVisitas(ByVal CodCliente As Long, ByVal CodDias As Long, ByVal CodEmpresa As Long) As Boolean
+    Public Function ExisteDetalleVisitas(ByVal CodCircuito As Long, ByVal CodDias As Long, ByVal CodEmpresa As Long) As Boolean
         ser.Abrir(sqlc)
         sql = ""
         sql = "SELECT CASE WHEN " & _
-              "(SELECT COUNT(*) AS CANTIDAD FROM CIRCUITOVISITAS WHERE CODEMPRESA = " & CodEmpresa & " AND CODDIAS = " & CodDias & " AND CODCIRCUITO = " & CodCliente & ") <= 0 " & _
+              "(SELECT COUNT(*) AS CANTIDAD FROM CIRCUITOVISITAS WHERE CODEMPRESA = " & CodEmpresa & " AND CODDIAS = " & CodDias & " AND CODCIRCUITO = " & CodCircuito & ") <= 0 " & _
               " THEN 'False' WHEN " & _
-              "(SELECT COUNT(*) AS CANTIDAD FROM CIRCUITOVISITAS WHERE CODEMPRESA = " & CodEmpresa & " AND CODDIAS = " & CodDias & " AND CODCIRCUITO = " & CodCliente & ") > 0 " & _
+              "(SELECT COUNT(*) AS CANTIDAD FROM CIRCUITOVISITAS WHERE CODEMPRESA = " & CodEmpresa & " AND CODDIAS = " & CodDias & " AND CODCIRCUITO = " & CodCircuito & ") > 0 " & _
               " THEN 'True' END AS Existe "
         Try
             cmd.CommandText = sql
@@ -158,7 +157,7 @@ Public Class sentCircuitoVisitas
             ser.Cerrar(sqlc)
         End Try
     End Function
-    Public Function CargarVisitas(ByVal codCliente As Long, ByVal empcodigo As Long) As DataTable
+    Public Function CargarVisitas(ByVal codCircuito As Long, ByVal empcodigo As Long) As DataTable
         dt.Rows.Clear()
         ser.Abrir(sqlc)
         sql = ""
@@ -166,7 +165,7 @@ Public Class sentCircuitoVisitas
         ' padding from the day fields.
         sql = " SELECT V.CODCIRCUITO AS CODCIRCUITO, V.CODDIAS AS CODDIAS, RTRIM(D.NUMDIAS) AS NUMDIAS,  RTRIM(D.DESDIAS) AS DESDIAS  " & _
                 " FROM CIRCUITOVISITAS V INNER JOIN CIRCUITODIAS D ON V.CODDIAS = D.CODDIAS " & _
-                " WHERE V.CODCIRCUITO = " & codCliente & _
+                " WHERE V.CODCIRCUITO = " & codCircuito & _
                 " AND V.CODEMPRESA = " & empcodigo & " "
         Try
             cmd.Connection = sqlc
